@@ -1,0 +1,126 @@
+Imports Autodesk.Revit.UI
+Imports Autodesk.Revit.DB
+Partial Public Class FmBrigeSuper
+    Inherits System.Windows.Forms.Form
+
+    Private Sub BuildDiaphragmTable()
+        Dim qshengzhuanghao As String = TextBox1.Text
+        ' The part before the colon is a 1-based row number in DataGridView1, and start and end
+        ' must share it.
+        Dim qishu As Integer = qshengzhuanghao.Split(":")(0)
+        Dim zhzhuanghao As String = TextBox2.Text
+        Dim zhongxu As Integer = zhzhuanghao.Split(":")(0)
+        If qishu <> zhongxu Then
+            MessageBox.Show("起终点应相同！", "提示")
+            Exit Sub
+        End If
+        ' Val returns 0 for non-numeric text, so such input is rejected below.
+        Dim banhou As Integer = Val(TextBox7.Text)
+        If banhou <= 0 Then
+            MessageBox.Show("板厚数据有误！", "提示")
+            Exit Sub
+        End If
+        Dim shulifuhao As String
+        Dim num As Integer
+        shulifuhao = TabControl1.TabPages(TabControl1.TabCount - 1).Text
+        num = 0
+        ' After a last tab named 横隔板2 the new tab is 横隔板3; any other last tab gives 横隔板1.
+        If shulifuhao.StartsWith("横隔板") Then
+            num = Val(shulifuhao.Replace("横隔板", "")) + 1
+        Else
+            num = 1
+        End If
+        TabControl1.TabPages.Add("横隔板" & num)
+        Dim dbg As New DataGridView
+        TabControl1.TabPages(TabControl1.TabCount - 1).Controls.Add(dbg)
+        dbg.Size = TabControl1.TabPages(0).Size
+        With dbg
+            .SelectionMode = DataGridViewSelectionMode.CellSelect
+            .ContextMenuStrip = ContextMenuStrip3
+            .MultiSelect = False
+            .AllowUserToAddRows = False
+            .ColumnHeadersVisible = False
+            Dim ii As Integer
+            For ii = 1 To 30
+                .Columns.Add("", "")
+                .Columns(.ColumnCount - 1).SortMode = DataGridViewColumnSortMode.NotSortable
+            Next
+            Dim columcount As Integer = 0 'max column count
+            For i = 0 To ListBox2.Items.Count - 1
+
+                ' An item like 空[A][B] gives name A, type B and the hollow kind; without the
+                ' leading 空 it is solid.
+                Dim zongkuangname As String = ListBox2.Items(i).ToString.Split("]")(0).Replace("空[", "").Replace("[", "")
+                Dim zongkuangtype As String = ListBox2.Items(i).ToString.Split("]")(1).Replace("]", "").Replace("[", "")
+                Dim shikong As String = ""
+                If ListBox2.Items(i).ToString.StartsWith("空") Then
+                    shikong = "空心"
+                Else
+                    shikong = "实心"
+                End If
+                .Rows.Add()
+                .Rows(.RowCount - 1).Cells(0).Value = "序号"
+                .Rows(.RowCount - 1).Cells(1).Value = "桩号"
+                .Rows(.RowCount - 1).Cells(2).Value = "实心/空心"
+                .Rows(.RowCount - 1).Cells(3).Value = "轮廓族名称"
+                .Rows(.RowCount - 1).Cells(4).Value = "轮廓族类型"
+                .Rows(.RowCount - 1).Cells(5).Value = "厚度"
+                .Rows.Add()
+                .Rows(.RowCount - 1).Cells(0).Value = qishu
+                .Rows(.RowCount - 1).Cells(1).Value = DataGridView1.Rows(qishu - 1).Cells(1).Value
+                .Rows(.RowCount - 1).Cells(2).Value = shikong
+                .Rows(.RowCount - 1).Cells(3).Value = zongkuangname
+                .Rows(.RowCount - 1).Cells(4).Value = zongkuangtype
+                .Rows(.RowCount - 1).Cells(5).Value = banhou
+                Dim sl_cs_param As New ArrayList
+                Dim ta As New Transaction(_revitDocument, "读取实例参数")
+                ta.Start()
+                Dim famtype = dabao.FindType(_revitDocument, zongkuangname, zongkuangtype)
+                Dim oInstance As FamilyInstance = _
+                _revitDocument.Create.NewFamilyInstance(XYZ.Zero, famtype, Autodesk.Revit.DB.Structure.StructuralType.NonStructural)
+                Dim dimp As Parameter
+                For Each dimp In oInstance.Parameters
+                    If dimp.Definition.ParameterGroup = BuiltInParameterGroup.PG_TEXT And Not dimp.IsReadOnly Then
+                        sl_cs_param.Add(dimp.Definition.Name & ":" & dimp.AsValueString)
+                        ' ComboBox5 gets each name once, and only when ComboBox6 has items.
+                        If ComboBox6.Items.Count > 0 And Not ComboBox5.Items.Contains(dimp.Definition.Name) Then
+                            ComboBox5.Items.Add(dimp.Definition.Name)
+                            ComboBox5.SelectedIndex = 0
+                            GroupBox3.Enabled = True
+                        End If
+                    End If
+                Next
+                ' Entries are "name:value", so sorting orders them by name and each name stays
+                ' paired with its value.
+                sl_cs_param.Sort()
+                For ig As Integer = 0 To sl_cs_param.Count - 1
+                    ' Parameter names go in the header row above and values in the row just added,
+                    ' from column 6 after the six fixed columns.
+                    .Rows(.RowCount - 2).Cells(ig + 6).Value = sl_cs_param(ig).ToString.Split(":")(0)
+                    .Rows(.RowCount - 1).Cells(ig + 6).Value = sl_cs_param(ig).ToString.Split(":")(1)
+                Next
+                If sl_cs_param.Count + 6 > columcount Then
+                    columcount = sl_cs_param.Count + 6
+                End If
+
+                ' Rolling back removes the temporary instance, which is placed only so its
+                ' parameters can be read, and leaves the model unchanged.
+                ta.RollBack()
+                ta = Nothing
+                ' A blank row separates profile blocks, with none after the last.
+                If i < ListBox2.Items.Count - 1 Then
+                    .Rows.Add()
+                End If
+            Next
+            ' Trims the 30 columns to the widest block; for example, 4 parameters give 10 columns.
+            dbg.ColumnCount = columcount
+            dbg.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
+            dbg.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells
+        End With
+        ListBox2.Items.Clear()
+        TextBox1.Text = ""
+        TextBox2.Text = ""
+        CheckBox1.Checked = False
+    End Sub
+
+End Class
