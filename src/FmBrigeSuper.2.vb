@@ -183,11 +183,13 @@ Partial Public Class FmBrigeSuper
                 Dim t As String = TabControl1.TabPages(i).Text
                 If t.StartsWith("横隔板") Then
                     Dim g_type As String = TextBox3.Text & " " & t
-                    BuildDiaphragm(g_type, FmlyDoc, cz_name, DGV_1, jwx, pt_cp, frmsp, trans_g, stpw)
+                    FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_name, DGV_1, jwx, pt_cp, frmsp, trans_g, stpw)
                 Else
                     Dim bhh As String = TextBox3.Text
                     FmlyDoc = BuildRoadFamily(FmlyDoc, cz_name, DGV_1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
                 End If
+                ' A builder that failed has closed the document, and the next one would work on nothing.
+                If FmlyDoc Is Nothing Then Exit For
             Next
         Else
             Dim DGV_1 As DataGridView = TabControl1.TabPages(0).Controls(0)
@@ -204,11 +206,12 @@ Partial Public Class FmBrigeSuper
                 Dim t As String = TabControl1.TabPages(i).Text
                 If t.StartsWith("横隔板") Then
                     Dim g_type As String = TextBox3.Text & " " & t
-                    BuildDiaphragm(g_type, FmlyDoc, cz_name, dgv1, jwx, pt_cp, frmsp, trans_g, stpw)
+                    FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_name, dgv1, jwx, pt_cp, frmsp, trans_g, stpw)
                 Else
                     Dim bhh As String = TextBox3.Text
                     FmlyDoc = BuildLoftFamily(FmlyDoc, cz_name, dgv1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
                 End If
+                If FmlyDoc Is Nothing Then Exit For
             Next
         End If
         ' A Nothing document means a builder already rolled back the group and closed the

@@ -123,4 +123,93 @@ Partial Public Class FmBrigeSuper
         CheckBox1.Checked = False
     End Sub
 
+    ''' <summary>
+    ''' Builds a 横隔板 tab into the family. Each profile row is placed at its route point less the
+    ''' reference point, turned by the route's angle less the direction offset, given the header's
+    ''' parameters, and extruded as thick as its 厚度 (mm) along the profile plane's normal.
+    ''' </summary>
+    Private Function BuildDiaphragm(ByVal as_type As String, ByVal doc As Document, ByVal fmly_para As FamilyParameter, _
+                                    ByVal dgv As DataGridView, ByVal jwx As Double, ByVal td_pt As XYZ, _
+                                    ByVal frmsp As ProgressForm, ByVal trans As TransactionGroup, ByVal stpw As Stopwatch) As Document
+        Dim trans_HG As New Transaction(doc, "插入横隔板")
+        trans_HG.Start()
+        dabao.IgnoreError(trans_HG)
+        Dim stl As Integer = 0
+        ' Header rows (序号) and the blank rows between blocks read as 0; header cells from column 6
+        ' on name the parameters of the rows below them.
+        For i As Integer = 0 To dgv.RowCount - 1
+            If Val(dgv.Rows(i).Cells(0).Value) = 0 Then
+                stl = i
+            Else
+                Dim type_gj, bh As String
+                type_gj = dgv.Rows(i).Cells(3).Value
+                bh = dgv.Rows(i).Cells(4).Value
+                If dabao.FindFamily(doc, type_gj) Is Nothing Then
+                    trans_HG.Commit()
+                    _revitDocument.EditFamily(dabao.FindFamily(_revitDocument, type_gj)).LoadFamily(doc)
+                    trans_HG.Start()
+                End If
+                Dim num As Integer = Val(dgv.Rows(i).Cells(0).Value)
+                Dim x, y, z As Double
+                x = dabao.dwzh(Val(DataGridView1.Rows(num - 1).Cells(2).Value), "米") - td_pt.X
+                y = dabao.dwzh(Val(DataGridView1.Rows(num - 1).Cells(3).Value), "米") - td_pt.Y
+                z = dabao.dwzh(Val(DataGridView1.Rows(num - 1).Cells(4).Value), "米") - td_pt.Z
+                Dim fmly_inst As FamilyInstance = doc.FamilyCreate.NewFamilyInstance(New XYZ(x, y, z), dabao.FindType(doc, type_gj, bh), _
+                                                                                     Autodesk.Revit.DB.Structure.StructuralType.NonStructural)
+                ElementTransformUtils.RotateElement(doc, fmly_inst.Id, Line.CreateBound(New XYZ(x, y, 0), New XYZ(x, y, 1)), _
+                                                    Val(DataGridView1.Rows(num - 1).Cells(5).Value) - jwx)
+                For m As Integer = 6 To dgv.ColumnCount - 1
+                    If dgv.Rows(stl).Cells(m).Value <> "" Then
+                        fmly_inst.Parameter(dgv.Rows(stl).Cells(m).Value).SetValueString(dgv.Rows(i).Cells(m).Value)
+                    End If
+                Next
+                trans_HG.Commit()
+                If frmsp.IsDisposed = True Then
+                    trans.RollBack()
+                    doc.Close(False)
+                    Return Nothing
+                End If
+                trans_HG.Start()
+                dabao.IgnoreError(trans_HG)
+                Dim pl As Plane = Nothing
+                Dim ra As ReferenceArray = GetProfileLoop(doc, fmly_inst, pl)
+                If ra.IsEmpty = True Then
+                    trans_HG.Commit()
+                    trans.RollBack()
+                    MessageBox.Show("建模失败：以下轮廓不是闭合的环！" & vbCrLf & vbCrLf & type_gj & "：" & bh, "提示")
+                    doc.Close(False)
+                    Return Nothing
+                End If
+                Dim thickness As XYZ = pl.Normal.Multiply(dabao.dwzh(Val(dgv.Rows(i).Cells(5).Value), "毫米"))
+                Try
+                    If dgv.Rows(i).Cells(2).Value = "空心" Then
+                        doc.FamilyCreate.NewExtrusionForm(False, ra, thickness)
+                    Else
+                        Dim fm_inst As Autodesk.Revit.DB.Form = doc.FamilyCreate.NewExtrusionForm(True, ra, thickness)
+                        doc.FamilyManager.AssociateElementParameterToFamilyParameter(fm_inst.Parameter(BuiltInParameter.MATERIAL_ID_PARAM), fmly_para)
+                    End If
+                Catch ex As Exception
+                    trans.RollBack()
+                    MessageBox.Show("建模失败：以下横隔板无法拉伸！" & vbCrLf & vbCrLf & type_gj & "：" & bh, "提示")
+                    doc.Close(False)
+                    Return Nothing
+                End Try
+                frmsp.Label1.Text = Trim(stpw.Elapsed.ToString.Split(".")(0))
+                Application.DoEvents()
+            End If
+        Next
+        frmsp.ProgressBar1.Value += 1
+        ' The extrusions stand on model curves of their own, so the profile families can go.
+        For Each ss As String In dabao.GatherFamilyArray(doc, "常规模型")
+            doc.Delete(dabao.FindFamily(doc, ss).Id)
+        Next
+        Try
+            doc.FamilyManager.NewType(as_type)
+        Catch ex As Exception
+
+        End Try
+        trans_HG.Commit()
+        Return doc
+    End Function
+
 End Class

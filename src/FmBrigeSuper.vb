@@ -16,6 +16,37 @@ Partial Public Class FmBrigeSuper
     Dim _application As Application
     Dim _revitDocument As Document
 
+    Public Sub New(ByVal uiApplication As UIApplication, ByVal category As String)
+        InitializeComponent()
+        _uiApplication = uiApplication
+        _application = uiApplication.Application
+        _revitDocument = uiApplication.ActiveUIDocument.Document
+        _projectCategory = category
+    End Sub
+
+    ''' <summary>
+    ''' Lists the project's generic-model families and its materials, and picks a direction.
+    ''' </summary>
+    Private Sub FillLists(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Text = _projectCategory & "上部结构"
+        dabao.WriteCombobox(ComboBox1, dabao.GatherFamilyArray(_revitDocument, "常规模型"))
+        dabao.WriteCombobox(ComboBox3, New FilteredElementCollector(_revitDocument).OfClass(GetType(Material)).ToElements().Select(Function(m) m.Name).ToArray())
+        ComboBox4.SelectedIndex = 0
+    End Sub
+
+    Private Sub ListTypes(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox1.SelectedIndexChanged
+        Dim types = New FilteredElementCollector(_revitDocument).OfClass(GetType(FamilySymbol)).ToElements().Cast(Of FamilySymbol)()
+        dabao.WriteCombobox(ComboBox2, types.Where(Function(s) s.Family.Name = ComboBox1.Text).Select(Function(s) s.Name).ToArray())
+    End Sub
+
+    Private Sub BuildModel(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
+        If _projectCategory = "道路" Then
+            BuildRoad()
+        Else
+            CreateBridgeFamily()
+        End If
+    End Sub
+
     Private Function CreateProfileInstances(familyDoc As Document, materialParam As FamilyParameter, group As TransactionGroup, progress As ProgressForm, watch As Stopwatch, angle As Double, origin As XYZ, typeName As String, startRow As Integer) As Document
 
         For k As Integer = 0 To TabControl1.TabPages.Count - 1
