@@ -73,7 +73,9 @@ Friend Module Ui
     ''' <summary>Selects the rows first to last and takes them as the range with 起终点.</summary>
     Public Sub PickRange(ByVal window As FmBrigeSuper, ByVal first As Integer, ByVal last As Integer)
         SelectRows(window, Enumerable.Range(first, last - first + 1).ToArray())
+        window.ContextMenuStrip1.Show(window.DataGridView1, Point.Empty)
         window.起终点ToolStripMenuItem.PerformClick()
+        window.ContextMenuStrip1.Close()
     End Sub
 
     Public Sub AddProfile(ByVal window As FmBrigeSuper, ByVal family As String, ByVal void As Boolean)

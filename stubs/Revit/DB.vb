@@ -525,7 +525,7 @@ Namespace Autodesk.Revit.DB
         Public Function LoadFamily(filePath As String) As Boolean
             RequireTransaction()
             If Not File.Exists(filePath) Then Return False
-            AddFamily(Saved(Path.GetFullPath(filePath)), Path.GetFileNameWithoutExtension(filePath.Split("\"c).Last()))
+            AddFamily(Saved(filePath), Path.GetFileNameWithoutExtension(filePath.Split("\"c).Last()))
             Return True
         End Function
 
@@ -542,10 +542,8 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Public Sub SaveAs(filePath As String)
-            Dim fullPath = Path.GetFullPath(filePath)
-            Directory.CreateDirectory(Path.GetDirectoryName(fullPath))
-            File.WriteAllLines(fullPath, Elements.Select(Function(e) e.GetType().Name & " " & e.Name))
-            Saved(fullPath) = Me
+            File.WriteAllLines(filePath, Elements.Select(Function(e) e.GetType().Name & " " & e.Name))
+            Saved(filePath) = Me
         End Sub
 
         Public Function Close(saveModified As Boolean) As Boolean
