@@ -19,6 +19,7 @@ Public Class JobTests
                 Assert.Equal("向前", window.ComboBox4.Text)
             End Sub)
     End Sub
+
     Private Shared ReadOnly Route As String() = {"1 K0+000 100 200 10 0", "2 K0+010 110 200 10 0", "3 K0+020 120 200 10 0", "4 K0+030 130 200 10 0"}
 
     <Fact>
