@@ -41,7 +41,9 @@ Partial Public Class FmBrigeSuper
                     Dim fmly As Family = dabao.FindFamily(_revitDocument, type_gj)
                     Dim nfmly_doc As Document = _revitDocument.EditFamily(fmly)
                     nfmly_doc.LoadFamily(doc)
+                    nfmly_doc.Close(False)
                     trans_LC.Start()
+                    dabao.IgnoreError(trans_LC)
                 End If
                 Dim num As Integer = Val(dgv.Rows(i).Cells(0).Value)
                 Dim x, y, z As Double
@@ -108,6 +110,7 @@ Partial Public Class FmBrigeSuper
                 doc.FamilyManager.AssociateElementParameterToFamilyParameter(para_dm, fmly_para)
             End If
         Catch ex As Exception
+            trans_LC.Commit()
             trans.RollBack()
             MessageBox.Show("建模失败：路线有误 或 族中前进方向、自定义轮廓方向设置有误！", "提示")
             doc.Close(False)
@@ -219,11 +222,13 @@ Partial Public Class FmBrigeSuper
         If Not FmlyDoc Is Nothing Then
             SaveAndLoadFamily(FmlyDoc, pt_cp, jwgzp_pt, TextBox3.Text, types)
         Else
+            frmsp.Close()
             Exit Sub
         End If
         ' Assimilate merges the sub-transactions into one undo step.
         trans_g.Assimilate()
         trans_g = Nothing
+        frmsp.Close()
     End Sub
 
 

@@ -97,7 +97,7 @@ Partial Public Class FmBrigeSuper
                     ' Parameter names go in the header row above and values in the row just added,
                     ' from column 6 after the six fixed columns.
                     .Rows(.RowCount - 2).Cells(ig + 6).Value = sl_cs_param(ig).ToString.Split(":")(0)
-                    .Rows(.RowCount - 1).Cells(ig + 6).Value = sl_cs_param(ig).ToString.Split(":")(1)
+                    .Rows(.RowCount - 1).Cells(ig + 6).Value = sl_cs_param(ig).ToString.Split(New Char() {":"c}, 2)(1)
                 Next
                 If sl_cs_param.Count + 6 > columcount Then
                     columcount = sl_cs_param.Count + 6
@@ -146,8 +146,11 @@ Partial Public Class FmBrigeSuper
                 bh = dgv.Rows(i).Cells(4).Value
                 If dabao.FindFamily(doc, type_gj) Is Nothing Then
                     trans_HG.Commit()
-                    _revitDocument.EditFamily(dabao.FindFamily(_revitDocument, type_gj)).LoadFamily(doc)
+                    Dim profile_doc As Document = _revitDocument.EditFamily(dabao.FindFamily(_revitDocument, type_gj))
+                    profile_doc.LoadFamily(doc)
+                    profile_doc.Close(False)
                     trans_HG.Start()
+                    dabao.IgnoreError(trans_HG)
                 End If
                 Dim num As Integer = Val(dgv.Rows(i).Cells(0).Value)
                 Dim x, y, z As Double
@@ -189,6 +192,7 @@ Partial Public Class FmBrigeSuper
                         doc.FamilyManager.AssociateElementParameterToFamilyParameter(fm_inst.Parameter(BuiltInParameter.MATERIAL_ID_PARAM), fmly_para)
                     End If
                 Catch ex As Exception
+                    trans_HG.Commit()
                     trans.RollBack()
                     MessageBox.Show("建模失败：以下横隔板无法拉伸！" & vbCrLf & vbCrLf & type_gj & "：" & bh, "提示")
                     doc.Close(False)

@@ -50,8 +50,9 @@ Partial Public Class FmBrigeSuper
             MessageBox.Show("命名不能包含下列字符：" & vbCrLf & "\ : ; / { } [ ] | < > * ? ` ~ """)
             Exit Sub
         End If
-        ' For roads, one family per profile is named name_family_type. All of these names are
-        ' checked before any table is built, so a clash stops the whole action.
+        ' For roads, one family per profile is named name_family_type, and a range group makes one
+        ' family named after its tab, name_形体N. All of these names are checked before any table
+        ' is built, so a clash stops the whole action.
         If _projectCategory = "道路" Then
             For i = 0 To ListBox2.Items.Count - 1 Step 1
                 ' Entries are read as "[family][type]", with an optional "空" prefix that is
@@ -59,6 +60,7 @@ Partial Public Class FmBrigeSuper
                 Dim A As String = ListBox2.Items(i).Split("][")(0).Replace("空[", "").Replace("[", "")
                 Dim b As String = ListBox2.Items(i).Split("][")(1).Replace("]", "").Replace("[", "")
                 Dim 族名 = TextBox3.Text & "_" & A & "_" & b
+                If RadioButton2.Checked And Not RadioButton3.Checked Then 族名 = TextBox3.Text & "_形体" & (TabControl1.TabPages.Count + 1)
                 If dabao.FindFamily(_revitDocument, 族名) IsNot Nothing Then
                     MessageBox.Show("项目中已含有名为 " & 族名 & " 的常规模型族！", "提示")
                     Exit Sub
@@ -72,7 +74,7 @@ Partial Public Class FmBrigeSuper
             For i = 0 To ListBox2.Items.Count - 1 Step 1
                 TabControl1.TabPages.Add(ListBox2.Items(i))
                 Dim 表 As New DataGridView
-                TabControl1.TabPages(i).Controls.Add(表)
+                TabControl1.TabPages(TabControl1.TabPages.Count - 1).Controls.Add(表)
                 表.Size = TabControl1.TabPages(0).Size
                 With 表
                     .SelectionMode = DataGridViewSelectionMode.CellSelect
@@ -320,9 +322,9 @@ Partial Public Class FmBrigeSuper
             arry.Add(DataGridView1.SelectedRows(i).Index)
         Next
         arry.Sort()
-        ' With no row selected, arry(0) raises an exception.
-        Dim A = arry(0)
-        Dim b = arry(arry.Count - 1)
+        ' With no row selected A and b are 0, and the block test below disables everything.
+        Dim A = If(length = 0, 0, arry(0))
+        Dim b = If(length = 0, 0, arry(arry.Count - 1))
         If length <> 1 Then
             ContextMenuStrip1.Items(0).Enabled = True
             ContextMenuStrip1.Items(1).Enabled = False

@@ -61,6 +61,7 @@ Partial Public Class FmBrigeSuper
             Dim f As Family = dabao.FindFamily(_revitDocument, category)
             Dim fDoc As Document = _revitDocument.EditFamily(f)
             fDoc.LoadFamily(familyDoc)
+            fDoc.Close(False)
             Dim t As New Transaction(familyDoc, "插入轮廓")
             t.Start()
             dabao.IgnoreError(t)
@@ -217,6 +218,7 @@ Partial Public Class FmBrigeSuper
                     SaveAndLoadFamily(fm, st2, sy, tname, laiyuan)
                 Else
                     ' The callee has already rolled back the group. Leaving here skips Assimilate.
+                    fmpgb.Close()
                     Exit Sub
                 End If
             Next
@@ -243,23 +245,26 @@ Partial Public Class FmBrigeSuper
                 If fm IsNot Nothing Then
                     SaveAndLoadFamily(fm, st2, sy, tname, laiyuan)
                 Else
+                    fmpgb.Close()
                     Exit Sub
                 End If
             Next
         End If
         ' Merges all transactions into one undo step named "道路建模".
         tg.Assimilate()
+        fmpgb.Close()
     End Sub
 
     Private Sub SaveAndLoadFamily(m As Document, st2 As XYZ, sy As XYZ, tname As String, laiyuan As String)
-        ' The family takes a round trip through a temporary file under its type name. The file is
-        ' deleted once it is loaded.
-        m.SaveAs("d:\" & tname & ".rfa")
+        ' The family takes a round trip through a file under its type name in the temporary folder.
+        ' The file is deleted once it is loaded.
+        Dim rfa As String = Path.Combine(Path.GetTempPath(), tname & ".rfa")
+        m.SaveAs(rfa)
         m.Close(False)
         Dim tr4 As New Transaction(_revitDocument, "载入族" & tname)
         tr4.Start()
-        _revitDocument.LoadFamily("d:\" & tname & ".rfa")
-        File.Delete("d:\" & tname & ".rfa")
+        _revitDocument.LoadFamily(rfa)
+        File.Delete(rfa)
         tr4.Commit()
         Dim tr As New Transaction(_revitDocument, "搭建" & tname)
         tr.Start()
@@ -279,7 +284,7 @@ Partial Public Class FmBrigeSuper
                 Exit For
             End If
         Next
-        fi.Parameter("材质").Set(mc.Id)
+        If mc IsNot Nothing Then fi.Parameter("材质").Set(mc.Id)
         fi.Symbol.Parameter(BuiltInParameter.ALL_MODEL_TYPE_COMMENTS).Set(TextBox4.Text)
         fi.Parameter(BuiltInParameter.ALL_MODEL_INSTANCE_COMMENTS).Set(laiyuan)
         tr.Commit()
@@ -295,6 +300,7 @@ Partial Public Class FmBrigeSuper
         Dim f As Family = dabao.FindFamily(_revitDocument, category)
         Dim fDoc As Document = _revitDocument.EditFamily(f)
         fDoc.LoadFamily(familyDoc)
+        fDoc.Close(False)
         Dim t As New Transaction(familyDoc, "插入轮廓")
         t.Start()
         dabao.IgnoreError(t)

@@ -27,6 +27,9 @@ Public Class JobTests
         Using window = Open("桥梁")
             TypeRoute(window, Route)
             Dim menu = window.ContextMenuStrip1
+            SelectRows(window)
+            menu.Show(window.DataGridView1, Point.Empty)
+            Assert.Equal({False, False, False, False}, {menu.Items(0).Enabled, menu.Items(1).Enabled, menu.Items(2).Enabled, window.Button2.Enabled})
             SelectRows(window, 1, 2)
             menu.Show(window.DataGridView1, Point.Empty)
             Assert.Equal({True, False, False, False}, {menu.Items(0).Enabled, menu.Items(1).Enabled, menu.Items(2).Enabled, window.Button2.Enabled})
@@ -160,18 +163,29 @@ Public Class JobTests
                           "命名不能包含下列字符：" & vbCrLf & "\ : ; / { } [ ] | < > * ? ` ~ """, "项目中已含有名为 路1_箱梁_标准 的常规模型族！"}, Messages)
             Assert.Equal(0, window.TabControl1.TabCount)
         End Using
+        ' A road's range group makes one family, named after its tab.
+        Using window = Prepare("道路", 0, 1)
+            SampleProject.AddProfileFamily(Project, "路1_形体1", Autodesk.Revit.DB.BuiltInParameterGroup.PG_GEOMETRY, 1, 1)
+            window.RadioButton2.Checked = True
+            AddProfile(window, "箱梁", False)
+            window.Button5.PerformClick()
+            Assert.Equal({"项目中已含有名为 路1_形体1 的常规模型族！"}, Messages)
+        End Using
     End Sub
 
     <Fact>
     Public Sub RoadBuildsAFamilyForEachProfile()
         Using window = Prepare("道路", 0, 2, "箱梁", "空箱室")
             window.Button5.PerformClick()
+            PickRange(window, 1, 3)
+            AddProfile(window, "横隔板", False)
+            window.Button5.PerformClick()
             window.Button6.PerformClick()
             Dim model = SampleProject.Describe(Project)
             Assert.Contains(String.Join(Environment.NewLine, "family 路1_箱梁_标准 (常规模型) types: 路1_箱梁_标准", "  loft solid, material parameter: 材质",
                                         "    profile (0, -19.685, 0) (0, 19.685, 0) (0, 19.685, -6.562) (0, -19.685, -6.562)"), model)
             Assert.Contains("family 路1_箱室_标准 (常规模型) types: 路1_箱室_标准" & Environment.NewLine & "  loft void", model)
-            For Each name In {"路1_箱梁_标准", "路1_箱室_标准"}
+            For Each name In {"路1_箱梁_标准", "路1_箱室_标准", "路1_横隔板_标准"}
                 Assert.Contains("instance " & name & " : " & name & " at (318.084, 636.168, 31.808), material: 混凝土 - 预制, type comments: 上部结构, comments: K0+000 - K0+020", model)
             Next
         End Using
@@ -185,6 +199,8 @@ Public Class JobTests
             window.TextBox7.Text = "500"
             AddProfile(window, "横隔板", False)
             window.Button5.PerformClick()
+            ' With no material chosen the instance keeps the family's own.
+            window.ComboBox3.SelectedIndex = -1
             window.Button6.PerformClick()
             ' Each loft profile's top edge is centred on its route point, less the first one.
             Assert.EndsWith("family 桥1 (常规模型) types: 桥1, 桥1 横隔板1
@@ -199,7 +215,7 @@ Public Class JobTests
   extrusion solid, material parameter: 材质
     profile (32.808, -16.404, 0) (32.808, 16.404, 0) (32.808, 16.404, -4.921) (32.808, -16.404, -4.921)
     profile (31.168, -16.404, 0) (31.168, 16.404, 0) (31.168, 16.404, -4.921) (31.168, -16.404, -4.921)
-instance 桥1 : 桥1 at (318.084, 636.168, 31.808), material: 混凝土 - 预制, type comments: 上部结构, comments: K0+000 - K0+020
+instance 桥1 : 桥1 at (318.084, 636.168, 31.808), material: , type comments: 上部结构, comments: K0+000 - K0+020
 ", SampleProject.Describe(Project))
             Assert.Empty(Messages)
         End Using
@@ -218,6 +234,19 @@ instance 桥1 : 桥1 at (318.084, 636.168, 31.808), material: 混凝土 - 预制
         ' One station gives one profile, and a loft needs two.
         Using window = Prepare("桥梁", 1, 1, "箱梁", "空箱室")
             Dim before = SampleProject.Describe(Project)
+            window.Button5.PerformClick()
+            window.Button6.PerformClick()
+            Assert.Equal({"建模失败：路线有误 或 族中前进方向、自定义轮廓方向设置有误！"}, Messages)
+            Assert.Equal(before, SampleProject.Describe(Project))
+        End Using
+        ' So in route mode, and the blocks after the failed one aren't built.
+        Using window = Prepare("桥梁", 1, 1)
+            Dim before = SampleProject.Describe(Project)
+            window.RadioButton2.Checked = True
+            AddProfile(window, "箱梁", False)
+            window.Button5.PerformClick()
+            PickRange(window, 0, 2)
+            AddProfile(window, "箱梁", False)
             window.Button5.PerformClick()
             window.Button6.PerformClick()
             Assert.Equal({"建模失败：路线有误 或 族中前进方向、自定义轮廓方向设置有误！"}, Messages)

@@ -436,7 +436,9 @@ Namespace Autodesk.Revit.DB
             _before = New List(Of Element)(Document.Elements)
         End Sub
 
+        ''' <summary>A group, like Revit's, can't roll back over a transaction still open in it.</summary>
         Public Sub RollBack()
+            If Not TypeOf Me Is Transaction AndAlso Document.OpenTransaction IsNot Nothing Then Throw New InvalidOperationException("A transaction in the group is still open.")
             Document.Elements.Clear()
             Document.Elements.AddRange(_before)
             Document.OpenTransaction = Nothing
