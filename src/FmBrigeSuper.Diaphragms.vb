@@ -20,21 +20,21 @@ Partial Public Class FmBrigeSuper
             MessageBox.Show("板厚数据有误！", "提示")
             Exit Sub
         End If
-        Dim shulifuhao As String
+        Dim lastTabText As String
         Dim num As Integer
-        shulifuhao = TabControl1.TabPages(TabControl1.TabCount - 1).Text
+        lastTabText = TabControl1.TabPages(TabControl1.TabCount - 1).Text
         num = 0
         ' After a last tab named 横隔板2 the new tab is 横隔板3; any other last tab gives 横隔板1.
-        If shulifuhao.StartsWith("横隔板") Then
-            num = Val(shulifuhao.Replace("横隔板", "")) + 1
+        If lastTabText.StartsWith("横隔板") Then
+            num = Val(lastTabText.Replace("横隔板", "")) + 1
         Else
             num = 1
         End If
         TabControl1.TabPages.Add("横隔板" & num)
-        Dim dbg As New DataGridView
-        TabControl1.TabPages(TabControl1.TabCount - 1).Controls.Add(dbg)
-        dbg.Size = TabControl1.TabPages(0).Size
-        With dbg
+        Dim dgv As New DataGridView
+        TabControl1.TabPages(TabControl1.TabCount - 1).Controls.Add(dgv)
+        dgv.Size = TabControl1.TabPages(0).Size
+        With dgv
             .SelectionMode = DataGridViewSelectionMode.CellSelect
             .ContextMenuStrip = ContextMenuStrip3
             .MultiSelect = False
@@ -113,9 +113,9 @@ Partial Public Class FmBrigeSuper
                 End If
             Next
             ' Trims the 30 columns to the widest block; for example, 4 parameters give 10 columns.
-            dbg.ColumnCount = columcount
-            dbg.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
-            dbg.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells
+            dgv.ColumnCount = columcount
+            dgv.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
+            dgv.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells
         End With
         ListBox2.Items.Clear()
         TextBox1.Text = ""

@@ -147,13 +147,13 @@ Partial Public Class FmBrigeSuper
 
         Dim trans_CZ As New Transaction(FmlyDoc, "新建材质")
         trans_CZ.Start()
-        Dim cz_name As FamilyParameter = FmlyDoc.FamilyManager.AddParameter _
+        Dim cz_para As FamilyParameter = FmlyDoc.FamilyManager.AddParameter _
             ("材质", BuiltInParameterGroup.PG_MATERIALS, ParameterType.Material, True)
         trans_CZ.Commit()
         trans_CZ = Nothing
         Dim dgv As DataGridView
         Dim pt_cp As XYZ
-        Dim types As String
+        Dim laiyuan As String
 
         Dim jwx As Double
         Dim v As String = ComboBox4.Text
@@ -177,7 +177,7 @@ Partial Public Class FmBrigeSuper
             y = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(0).Cells(0).Value) - 1).Cells(3).Value), "米")
             z = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(0).Cells(0).Value) - 1).Cells(4).Value), "米")
             pt_cp = New XYZ(x, y, z)
-            types = dgv.Rows(0).Cells(1).Value & " - " & dgv.Rows(dgv.RowCount - 1).Cells(1).Value
+            laiyuan = dgv.Rows(0).Cells(1).Value & " - " & dgv.Rows(dgv.RowCount - 1).Cells(1).Value
             ' Road mode advances the bar per row and per tab, hence rows times tabs.
             frmsp.ProgressBar1.Maximum = dgv.RowCount * TabControl1.TabPages.Count
             frmsp.ProgressBar1.Value = 0
@@ -186,10 +186,10 @@ Partial Public Class FmBrigeSuper
                 Dim t As String = TabControl1.TabPages(i).Text
                 If t.StartsWith("横隔板") Then
                     Dim g_type As String = TextBox3.Text & " " & t
-                    FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_name, DGV_1, jwx, pt_cp, frmsp, trans_g, stpw)
+                    FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_para, DGV_1, jwx, pt_cp, frmsp, trans_g, stpw)
                 Else
                     Dim bhh As String = TextBox3.Text
-                    FmlyDoc = BuildRoadFamily(FmlyDoc, cz_name, DGV_1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
+                    FmlyDoc = BuildRoadFamily(FmlyDoc, cz_para, DGV_1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
                 End If
                 ' A builder that failed has closed the document, and the next one would work on nothing.
                 If FmlyDoc Is Nothing Then Exit For
@@ -201,7 +201,7 @@ Partial Public Class FmBrigeSuper
             y = dabao.dwzh(Val(DataGridView1.Rows(Val(DGV_1.Rows(1).Cells(0).Value) - 1).Cells(3).Value), "米")
             z = dabao.dwzh(Val(DataGridView1.Rows(Val(DGV_1.Rows(1).Cells(0).Value) - 1).Cells(4).Value), "米")
             pt_cp = New XYZ(x, y, z)
-            types = DGV_1.Rows(1).Cells(1).Value & " - " & DGV_1.Rows(DGV_1.RowCount - 1).Cells(1).Value
+            laiyuan = DGV_1.Rows(1).Cells(1).Value & " - " & DGV_1.Rows(DGV_1.RowCount - 1).Cells(1).Value
             frmsp.ProgressBar1.Maximum = TabControl1.TabPages.Count
             frmsp.ProgressBar1.Value = 0
             For i As Integer = 0 To TabControl1.TabPages.Count - 1
@@ -209,10 +209,10 @@ Partial Public Class FmBrigeSuper
                 Dim t As String = TabControl1.TabPages(i).Text
                 If t.StartsWith("横隔板") Then
                     Dim g_type As String = TextBox3.Text & " " & t
-                    FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_name, dgv1, jwx, pt_cp, frmsp, trans_g, stpw)
+                    FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_para, dgv1, jwx, pt_cp, frmsp, trans_g, stpw)
                 Else
                     Dim bhh As String = TextBox3.Text
-                    FmlyDoc = BuildLoftFamily(FmlyDoc, cz_name, dgv1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
+                    FmlyDoc = BuildLoftFamily(FmlyDoc, cz_para, dgv1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
                 End If
                 If FmlyDoc Is Nothing Then Exit For
             Next
@@ -220,7 +220,7 @@ Partial Public Class FmBrigeSuper
         ' A Nothing document means a builder already rolled back the group and closed the
         ' document.
         If Not FmlyDoc Is Nothing Then
-            SaveAndLoadFamily(FmlyDoc, pt_cp, jwgzp_pt, TextBox3.Text, types)
+            SaveAndLoadFamily(FmlyDoc, pt_cp, jwgzp_pt, TextBox3.Text, laiyuan)
         Else
             frmsp.Close()
             Exit Sub
@@ -234,7 +234,7 @@ Partial Public Class FmBrigeSuper
 
     Private Function GetProfileLoop(ByVal doc As Document, ByVal fmlyinst As FamilyInstance, Optional ByRef pl As Plane = Nothing) As ReferenceArray
         Dim ref_arr As New ReferenceArray
-        Dim LNarr As New CurveArray
+        Dim cur_arr As New CurveArray
         Dim LNAr As New ArrayList
         Dim nop As New Options
         nop.DetailLevel = ViewDetailLevel.Medium
@@ -247,7 +247,7 @@ Partial Public Class FmBrigeSuper
                 ' Curves are moved into the family's coordinates so the loop and the new model
                 ' curves match the placed instance.
                 lc_cur = c.CreateTransformed(fmlyinst.GetTransform())
-                LNarr.Append(lc_cur)
+                cur_arr.Append(lc_cur)
                 LNAr.Add(lc_cur)
             End If
         Next
@@ -291,16 +291,16 @@ Partial Public Class FmBrigeSuper
             End If
         End If
 
-        Dim name_pl As Plane = _application.Create.NewPlane(LNarr)
+        Dim loop_pl As Plane = _application.Create.NewPlane(cur_arr)
 
-        Dim sp As SketchPlane = SketchPlane.Create(doc, name_pl)
+        Dim sp As SketchPlane = SketchPlane.Create(doc, loop_pl)
 
         ' References are appended in extraction order, not chain order.
-        For Each line As Curve In LNarr
+        For Each line As Curve In cur_arr
             Dim v As ModelCurve = doc.FamilyCreate.NewModelCurve(line, sp)
             ref_arr.Append(v.GeometryCurve.Reference)
         Next
-        pl = name_pl
+        pl = loop_pl
         Return ref_arr
     End Function
     Private Sub AddProfileEntry(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click

@@ -20,7 +20,7 @@ Partial Public Class FmBrigeSuper
     ''' BuildDiaphragmTable, RadioButton1 adds one tab per profile, and the remaining mode adds one
     ''' tab holding a block of rows per ListBox2 entry.
     ''' </summary>
-    Private Sub CreateProfileFamilies(ByVal 发送者 As System.Object, ByVal 事件 As System.EventArgs) Handles Button5.Click
+    Private Sub CreateParameterTables(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         If RadioButton1.Checked = True Then
             If TextBox1.Text = "" Or TextBox2.Text = "" Then
                 MessageBox.Show("无起终点数据！", "提示")
@@ -46,7 +46,7 @@ Partial Public Class FmBrigeSuper
             MessageBox.Show("项目中已含有名为 " & TextBox3.Text & " 的常规模型族！", "提示")
             Exit Sub
         End If
-        If dabao.IsValidFileName(TextBox3.Text) Then
+        If dabao.HasInvalidFileNameChar(TextBox3.Text) Then
             MessageBox.Show("命名不能包含下列字符：" & vbCrLf & "\ : ; / { } [ ] | < > * ? ` ~ """)
             Exit Sub
         End If
@@ -287,7 +287,7 @@ Partial Public Class FmBrigeSuper
     ''' In this mode tunnels hide CheckBox2 and also uncheck it, so a hidden tick is not carried
     ''' into this mode.
     ''' </summary>
-    Private Sub UpdateLayoutForRouteMode(ByVal 发送者 As System.Object, ByVal 事件 As System.EventArgs) Handles RadioButton2.CheckedChanged
+    Private Sub UpdateLayoutForRouteMode(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RadioButton2.CheckedChanged
         If RadioButton2.Checked = True Then
             Button4.Text = "+ 起终点和轮廓"
             Button4.Size = New System.Drawing.Size(10, 10)
@@ -315,7 +315,7 @@ Partial Public Class FmBrigeSuper
     ''' The menu items and buttons are enabled only for a contiguous block of selected rows. Items 1
     ''' and 2 and both buttons also need exactly one selected row.
     ''' </summary>
-    Private Sub UpdateContextMenuState(ByVal 发送者 As Object, ByVal 事件 As System.ComponentModel.CancelEventArgs) Handles ContextMenuStrip1.Opening
+    Private Sub UpdateContextMenuState(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles ContextMenuStrip1.Opening
         Dim length = DataGridView1.SelectedRows.Count '获取选中行的数量
         Dim arry As New ArrayList
         For i = 0 To length - 1 Step 1
@@ -355,7 +355,7 @@ Partial Public Class FmBrigeSuper
     ''' The start field is filled from the lowest selected row and the end field from the highest,
     ''' whatever order the rows were selected in.
     ''' </summary>
-    Private Sub FillRangeFromSelection(ByVal 发送者 As System.Object, ByVal 事件 As System.EventArgs) Handles 起终点ToolStripMenuItem.Click
+    Private Sub FillRangeFromSelection(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 起终点ToolStripMenuItem.Click
         Dim length = DataGridView1.SelectedRows.Count '获取选中行的数量  
         Dim arry As New ArrayList
         For i = 0 To length - 1 Step 1

@@ -161,26 +161,26 @@ Partial Public Class FmBrigeSuper
 
 
     Private Sub BuildRoad()
-        Dim FF0 As Double
+        Dim jwx As Double
         Dim sy As XYZ = dabao.BasePoint(_revitDocument, "英尺")
         ' Turns the chosen forward direction into an angle offset. Forward 3π/2, back π/2, left π,
         ' right 0. Any other text leaves 0.
         Select Case ComboBox4.Text
             Case "向前"
-                FF0 = Math.PI * (3 / 2)
+                jwx = Math.PI * (3 / 2)
             Case "向后"
-                FF0 = Math.PI / 2
+                jwx = Math.PI / 2
             Case "向左"
-                FF0 = Math.PI
+                jwx = Math.PI
             Case "向右"
-                FF0 = 0
+                jwx = 0
         End Select
 
         Dim laiyuan As String = ""
         Dim fmpgb As New ProgressForm
         fmpgb.Show(Me)
-        Dim s As New Stopwatch
-        s.Start()
+        Dim watch As New Stopwatch
+        watch.Start()
         Dim tg As New TransactionGroup(_revitDocument, "道路建模")
 
         tg.Start()
@@ -201,19 +201,19 @@ Partial Public Class FmBrigeSuper
             For c As Integer = 0 To TabControl1.TabPages.Count - 1
                 ' The adaptive generic model template is looked up under ProgramData for the
                 ' running version number.
-                Dim m As Document = _application.NewFamilyDocument("C:\ProgramData\Autodesk\RVT " & _application.VersionNumber & "\Family Templates\Chinese\自适应公制常规模型.rft")
-                Dim t As New Transaction(m, "新建材质")
+                Dim familyDoc As Document = _application.NewFamilyDocument("C:\ProgramData\Autodesk\RVT " & _application.VersionNumber & "\Family Templates\Chinese\自适应公制常规模型.rft")
+                Dim t As New Transaction(familyDoc, "新建材质")
                 t.Start()
                 ' The material parameter is an instance parameter, because SaveAndLoadFamily sets
                 ' it on the placed instance.
-                Dim param2 As FamilyParameter = m.FamilyManager.AddParameter("材质", BuiltInParameterGroup.PG_MATERIALS, ParameterType.Material, True)
+                Dim materialParam As FamilyParameter = familyDoc.FamilyManager.AddParameter("材质", BuiltInParameterGroup.PG_MATERIALS, ParameterType.Material, True)
                 t.Commit()
                 Dim dgv2 As DataGridView = CType(TabControl1.TabPages.Item(c).Controls(0), DataGridView)
                 Dim name As String = TabControl1.TabPages.Item(c).Text
                 Dim category As String = name.Split("]")(0).Replace("空[", "").Replace("[", "")
                 Dim profile As String = name.Split("]")(1).Replace("]", "").Replace("[", "")
                 Dim tname As String = TextBox3.Text & "_" & category & "_" & profile
-                Dim fm = BuildRoadFamily(m, param2, dgv2, name, tg, fmpgb, s, FF0, st2, tname)
+                Dim fm = BuildRoadFamily(familyDoc, materialParam, dgv2, name, tg, fmpgb, watch, jwx, st2, tname)
                 If fm IsNot Nothing Then
                     SaveAndLoadFamily(fm, st2, sy, tname, laiyuan)
                 Else
@@ -233,15 +233,15 @@ Partial Public Class FmBrigeSuper
             fmpgb.ProgressBar1.Maximum = TabControl1.TabPages.Count
             fmpgb.ProgressBar1.Value = 0
             For c As Integer = 0 To TabControl1.TabPages.Count - 1
-                Dim m As Document = _application.NewFamilyDocument("C:\ProgramData\Autodesk\RVT " & _application.VersionNumber & "\Family Templates\Chinese\自适应公制常规模型.rft")
-                Dim t As New Transaction(m, "新建材质")
+                Dim familyDoc As Document = _application.NewFamilyDocument("C:\ProgramData\Autodesk\RVT " & _application.VersionNumber & "\Family Templates\Chinese\自适应公制常规模型.rft")
+                Dim t As New Transaction(familyDoc, "新建材质")
                 t.Start()
-                Dim param2 As FamilyParameter = m.FamilyManager.AddParameter("材质", BuiltInParameterGroup.PG_MATERIALS, ParameterType.Material, True)
+                Dim materialParam As FamilyParameter = familyDoc.FamilyManager.AddParameter("材质", BuiltInParameterGroup.PG_MATERIALS, ParameterType.Material, True)
                 t.Commit()
                 Dim dgv2 As DataGridView = CType(TabControl1.TabPages.Item(c).Controls(0), DataGridView)
                 Dim name As String = TabControl1.TabPages.Item(c).Text
                 Dim tname As String = TextBox3.Text & "_" & name
-                Dim fm = BuildLoftFamily(m, param2, dgv2, name, tg, fmpgb, s, FF0, st2, tname)
+                Dim fm = BuildLoftFamily(familyDoc, materialParam, dgv2, name, tg, fmpgb, watch, jwx, st2, tname)
                 If fm IsNot Nothing Then
                     SaveAndLoadFamily(fm, st2, sy, tname, laiyuan)
                 Else
@@ -255,17 +255,17 @@ Partial Public Class FmBrigeSuper
         fmpgb.Close()
     End Sub
 
-    Private Sub SaveAndLoadFamily(m As Document, st2 As XYZ, sy As XYZ, tname As String, laiyuan As String)
+    Private Sub SaveAndLoadFamily(familyDoc As Document, st2 As XYZ, sy As XYZ, tname As String, laiyuan As String)
         ' The family takes a round trip through a file under its type name in the temporary folder.
         ' The file is deleted once it is loaded.
         Dim rfa As String = Path.Combine(Path.GetTempPath(), tname & ".rfa")
-        m.SaveAs(rfa)
-        m.Close(False)
-        Dim tr4 As New Transaction(_revitDocument, "载入族" & tname)
-        tr4.Start()
+        familyDoc.SaveAs(rfa)
+        familyDoc.Close(False)
+        Dim trLoad As New Transaction(_revitDocument, "载入族" & tname)
+        trLoad.Start()
         _revitDocument.LoadFamily(rfa)
         File.Delete(rfa)
-        tr4.Commit()
+        trLoad.Commit()
         Dim tr As New Transaction(_revitDocument, "搭建" & tname)
         tr.Start()
 

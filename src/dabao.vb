@@ -80,7 +80,7 @@ Module dabao
     End Sub
 
     ''' <summary>True when the name holds a character that a file name may not.</summary>
-    Public Function IsValidFileName(ByVal name As String) As Boolean
+    Public Function HasInvalidFileNameChar(ByVal name As String) As Boolean
         Return name.IndexOfAny("\:;/{}[]|<>*?`~""".ToCharArray()) >= 0
     End Function
 

@@ -30,9 +30,9 @@ Public Class RuleTests
     <Fact>
     Public Sub DabaoNamesUnitsAndLookups()
         For Each c In "\:;/{}[]|<>*?`~"""
-            Assert.True(dabao.IsValidFileName("桥" & c & "1"))
+            Assert.True(dabao.HasInvalidFileNameChar("桥" & c & "1"))
         Next
-        Assert.False(dabao.IsValidFileName("桥_1 (左幅).2"))
+        Assert.False(dabao.HasInvalidFileNameChar("桥_1 (左幅).2"))
         Assert.Equal(32.808, dabao.dwzh(10, "米"), 3)
         Assert.Equal(1.64, dabao.dwzh(500, "毫米"), 3)
         Dim sample = SampleProject.Open()
