@@ -156,8 +156,7 @@ Partial Public Class FmBrigeSuper
         Dim laiyuan As String
 
         Dim jwx As Double
-        Dim v As String = ComboBox4.Text
-        Select Case v
+        Select Case ComboBox4.Text
             Case "向前"
                 ' jwx is the heading offset subtracted from every profile rotation.
                 jwx = Math.PI * 3 / 2
@@ -188,8 +187,7 @@ Partial Public Class FmBrigeSuper
                     Dim g_type As String = TextBox3.Text & " " & t
                     FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_para, DGV_1, jwx, pt_cp, frmsp, trans_g, stpw)
                 Else
-                    Dim bhh As String = TextBox3.Text
-                    FmlyDoc = BuildRoadFamily(FmlyDoc, cz_para, DGV_1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
+                    FmlyDoc = BuildRoadFamily(FmlyDoc, cz_para, DGV_1, t, trans_g, frmsp, stpw, jwx, pt_cp, TextBox3.Text)
                 End If
                 ' A builder that failed has closed the document, and the next one would work on nothing.
                 If FmlyDoc Is Nothing Then Exit For
@@ -211,8 +209,7 @@ Partial Public Class FmBrigeSuper
                     Dim g_type As String = TextBox3.Text & " " & t
                     FmlyDoc = BuildDiaphragm(g_type, FmlyDoc, cz_para, dgv1, jwx, pt_cp, frmsp, trans_g, stpw)
                 Else
-                    Dim bhh As String = TextBox3.Text
-                    FmlyDoc = BuildLoftFamily(FmlyDoc, cz_para, dgv1, t, trans_g, frmsp, stpw, jwx, pt_cp, bhh)
+                    FmlyDoc = BuildLoftFamily(FmlyDoc, cz_para, dgv1, t, trans_g, frmsp, stpw, jwx, pt_cp, TextBox3.Text)
                 End If
                 If FmlyDoc Is Nothing Then Exit For
             Next
@@ -355,9 +352,8 @@ Partial Public Class FmBrigeSuper
     End Sub
 
     Private Sub RemoveSelectedEntry(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除ToolStripMenuItem.Click
-        Dim ta As Integer = ListBox2.SelectedIndex
         If ListBox2.SelectedIndex > -1 Then
-            ListBox2.Items.RemoveAt(ta)
+            ListBox2.Items.RemoveAt(ListBox2.SelectedIndex)
         End If
         ' Clearing the selection means a second delete without a new selection does nothing.
         ListBox2.SelectedIndex = -1

@@ -147,7 +147,7 @@ Partial Public Class FmBrigeSuper
             If _projectCategory = "道路" Then
                 ' The tab title counts the existing pages, so the third tab added is "形体3".
                 ' Outside road projects it also carries 空心 or 实心 from CheckBox1.
-                TabControl1.TabPages.Add("形体" & (TabControl1.TabPages.Count + 1) & "")
+                TabControl1.TabPages.Add("形体" & (TabControl1.TabPages.Count + 1))
             Else
                 TabControl1.TabPages.Add("形体" & (TabControl1.TabPages.Count + 1) & "_" & 空心)
             End If
@@ -364,12 +364,10 @@ Partial Public Class FmBrigeSuper
         arry.Sort()
         Dim A = arry(0)
         Dim b = arry(arry.Count - 1)
-        Dim q As Integer = A
         ' The format is "col0:col1,col2,col3,col4". The validation reads only the part before the
         ' colon.
-        TextBox1.Text = DataGridView1.Rows(q).Cells(0).Value & ":" & DataGridView1.Rows(q).Cells(1).Value & "," & DataGridView1.Rows(q).Cells(2).Value & "," & DataGridView1.Rows(q).Cells(3).Value & "," & DataGridView1.Rows(q).Cells(4).Value
-        q = b
-        TextBox2.Text = DataGridView1.Rows(q).Cells(0).Value & ":" & DataGridView1.Rows(q).Cells(1).Value & "," & DataGridView1.Rows(q).Cells(2).Value & "," & DataGridView1.Rows(q).Cells(3).Value & "," & DataGridView1.Rows(q).Cells(4).Value
+        TextBox1.Text = DataGridView1.Rows(A).Cells(0).Value & ":" & DataGridView1.Rows(A).Cells(1).Value & "," & DataGridView1.Rows(A).Cells(2).Value & "," & DataGridView1.Rows(A).Cells(3).Value & "," & DataGridView1.Rows(A).Cells(4).Value
+        TextBox2.Text = DataGridView1.Rows(b).Cells(0).Value & ":" & DataGridView1.Rows(b).Cells(1).Value & "," & DataGridView1.Rows(b).Cells(2).Value & "," & DataGridView1.Rows(b).Cells(3).Value & "," & DataGridView1.Rows(b).Cells(4).Value
     End Sub
 #End Region
 

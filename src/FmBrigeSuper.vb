@@ -50,7 +50,7 @@ Partial Public Class FmBrigeSuper
     Private Function CreateProfileInstances(familyDoc As Document, materialParam As FamilyParameter, group As TransactionGroup, progress As ProgressForm, watch As Stopwatch, angle As Double, origin As XYZ, typeName As String, startRow As Integer) As Document
 
         For k As Integer = 0 To TabControl1.TabPages.Count - 1
-            Dim dgv As DataGridView = CType(TabControl1.TabPages.Item(k).Controls(0), DataGridView)
+            Dim dgv As DataGridView = TabControl1.TabPages.Item(k).Controls(0)
             Dim name As String = TabControl1.TabPages.Item(k).Text
             ' Tab text is read as an optional "空", then "[category]", then the profile name. The
             ' part before the first "[" decides void or solid, and a missing "]" throws here.
@@ -186,7 +186,7 @@ Partial Public Class FmBrigeSuper
         tg.Start()
         '插入坐标点
         If RadioButton1.Checked = True Then
-            Dim dgv As DataGridView = CType(TabControl1.TabPages.Item(0).Controls(0), DataGridView)
+            Dim dgv As DataGridView = TabControl1.TabPages.Item(0).Controls(0)
             Dim pointx = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(0).Cells(0).Value) - 1).Cells(2).Value), "米")
             Dim pointy = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(0).Cells(0).Value) - 1).Cells(3).Value), "米")
             Dim pointz = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(0).Cells(0).Value) - 1).Cells(4).Value), "米")
@@ -208,7 +208,7 @@ Partial Public Class FmBrigeSuper
                 ' it on the placed instance.
                 Dim materialParam As FamilyParameter = familyDoc.FamilyManager.AddParameter("材质", BuiltInParameterGroup.PG_MATERIALS, ParameterType.Material, True)
                 t.Commit()
-                Dim dgv2 As DataGridView = CType(TabControl1.TabPages.Item(c).Controls(0), DataGridView)
+                Dim dgv2 As DataGridView = TabControl1.TabPages.Item(c).Controls(0)
                 Dim name As String = TabControl1.TabPages.Item(c).Text
                 Dim category As String = name.Split("]")(0).Replace("空[", "").Replace("[", "")
                 Dim profile As String = name.Split("]")(1).Replace("]", "").Replace("[", "")
@@ -224,7 +224,7 @@ Partial Public Class FmBrigeSuper
             Next
         Else
             ' This mode takes its origin and source text from row 1 instead of row 0.
-            Dim dgv As DataGridView = CType(TabControl1.TabPages.Item(0).Controls(0), DataGridView)
+            Dim dgv As DataGridView = TabControl1.TabPages.Item(0).Controls(0)
             Dim pointx = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(1).Cells(0).Value) - 1).Cells(2).Value), "米")
             Dim pointy = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(1).Cells(0).Value) - 1).Cells(3).Value), "米")
             Dim pointz = dabao.dwzh(Val(DataGridView1.Rows(Val(dgv.Rows(1).Cells(0).Value) - 1).Cells(4).Value), "米")
@@ -238,7 +238,7 @@ Partial Public Class FmBrigeSuper
                 t.Start()
                 Dim materialParam As FamilyParameter = familyDoc.FamilyManager.AddParameter("材质", BuiltInParameterGroup.PG_MATERIALS, ParameterType.Material, True)
                 t.Commit()
-                Dim dgv2 As DataGridView = CType(TabControl1.TabPages.Item(c).Controls(0), DataGridView)
+                Dim dgv2 As DataGridView = TabControl1.TabPages.Item(c).Controls(0)
                 Dim name As String = TabControl1.TabPages.Item(c).Text
                 Dim tname As String = TextBox3.Text & "_" & name
                 Dim fm = BuildLoftFamily(familyDoc, materialParam, dgv2, name, tg, fmpgb, watch, jwx, st2, tname)
